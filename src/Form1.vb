@@ -112,6 +112,7 @@ Public Class Form1
                 Application.DoEvents()
             Next
         End If
+        pierwotna_nazwa_Pliku = OpenFileDialog1.SafeFileName
 
 
         'DataTable
