@@ -2,9 +2,9 @@
 ' formularza pochodnego (jego metodę Konfiguracja_Call).
 Public Class Form_Pusta
     Inherits Form
-    Public WithEvents SS_Gorny As New StatusStrip With {.Dock = DockStyle.Top, .SizingGrip = False}
-    Public WithEvents SS_Dolny As New StatusStrip
-    Public WithEvents TSL_Status As New ToolStripStatusLabel
+    Public SS_Gorny As New StatusStrip With {.Dock = DockStyle.Top, .SizingGrip = False}
+    Public SS_Dolny As New StatusStrip
+    Public TSL_Status As New ToolStripStatusLabel
     Public WithEvents _Form_Opcje As New Button With {.Text = "Opcje", .Size = New Size(60, 23)}
 
     Public Sub New()

@@ -11,7 +11,7 @@ Public Module JK_Module1
     Public Sub oo()
         Dim Opis As String = "Błąd " & Err.Number & ": " & Err.Description
         If _Bledy_Do_Logu Then
-            IO.File.AppendAllText(IO.Path.Combine(Application.StartupPath, Application.ProductName & ".log"), Now.ToString & " " & Opis & vbCrLf)
+            IO.File.AppendAllText(IO.Path.Combine(IO.Path.GetTempPath(), Application.ProductName & ".log"), Now.ToString & " " & Opis & vbCrLf)
         End If
         Dim Okno = Application.OpenForms.OfType(Of Form_Pusta).LastOrDefault
         If _Bledy_Do_Statusu AndAlso Okno IsNot Nothing Then Okno.TSL_Status.Text = Opis

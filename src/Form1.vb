@@ -344,8 +344,8 @@ Public Class Form1
         Dim v_nip As String = "", v_name As String = "", v_firstname As String = "", v_lastname As String = "", v_address As String = "", v_city As String = ""
 
         ' Seller data is read from the row at index 1, so the table must hold at least two rows.
-        ' The NIP keeps only what follows the first "PL".
-        v_nip = Mid(_DataTable.Rows(1)("v_nip").ToString, InStr(_DataTable.Rows(1)("v_nip").ToString, "PL") + 2)
+        ' The NIP keeps only what follows the first "PL", where there is one.
+        v_nip = Mid(_DataTable.Rows(1)("v_nip").ToString, If(InStr(_DataTable.Rows(1)("v_nip").ToString, "PL") > 0, InStr(_DataTable.Rows(1)("v_nip").ToString, "PL") + 2, 1))
         v_name = _DataTable.Rows(1)("vendor")
         v_firstname = _DataTable.Rows(1)("vendor")
         v_lastname = ""

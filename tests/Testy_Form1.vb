@@ -171,11 +171,12 @@ Public Class Testy_Form1
         Dim F = Uruchom("CSV")
         Wczytaj(F, Zapisz_CSV("zla_data.csv", {Naglowek,
             "FV/1,2024-05-03 10:00:00,PL5252344078,Firma A,Jan,Kowalski,100,23,123,0.23" & Sprzedawca,
-            "FV/2,2024-13-45,PL5252344078,Firma B,Jan,Kowalski,100,23,123,0.23" & Sprzedawca}))
+            "FV/2,2024-13-45,PL5252344078,Firma B,Jan,Kowalski,100,23,123,0.23" & Sprzedawca.Replace("PL ", "")})) ' seller NIP without "PL" in row 1
         Znajdz(Of DateTimePicker)(F, "DateTimePicker1").Value = #5/3/2024#
         Dim JPK = XDocument.Parse(Eksportuj(F, Komunikat, Komunikat).Tekst)
         Assert.Equal("|Red|Błędny format daty!" & vbCrLf & vbCrLf & "Data: 2024-13-45" & vbCrLf & vbCrLf & "Przerywam pracę!", Komunikaty(1).Substring(Komunikaty(1).IndexOf("|")))
         Assert.Equal({"FV/1"}, JPK.Descendants.Where(Function(e) e.Name.LocalName = "DowodSprzedazy").Select(Function(e) e.Value))
         Assert.Contains("|Green|", Komunikaty(2))
+        Assert.Equal("1112223344", JPK.Descendants.Single(Function(e) e.Name.LocalName = "NIP").Value)
     End Sub
 End Class
