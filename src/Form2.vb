@@ -2,10 +2,6 @@ Imports JK_Bibliotekax_4.JK_Rejestry
 
 ' Konfiguracja opcji dodatkowych programu (MyApp_Par_Dodatkowe): wiersz na opcję, zapis w rejestrze.
 Public Class Form2
-    Public Sub New()
-        InitializeComponent()
-    End Sub
-
     Private Sub Form2_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         For Each Opcja In MyApp_Par_Dodatkowe
             Dim Wartosc As New ComboBox With {.Name = Opcja.Nazwa, .Dock = DockStyle.Fill}

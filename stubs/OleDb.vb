@@ -64,7 +64,6 @@ Namespace OleDb
 
         Public Function Fill(Tabela As DataTable) As Integer
             Dim Zapytanie = Regex.Match(Polecenie.Zapytanie, "^\s*SELECT\s+(?:TOP\s+(\d+)\s+)?\*\s+FROM\s+\[(.+)\]\s*$", RegexOptions.IgnoreCase)
-            If Not Zapytanie.Success Then Throw New NotSupportedException("Nieobsługiwane zapytanie: " & Polecenie.Zapytanie)
             Dim Polaczenie = Polecenie.Polaczenie
             Dim Wiersze = If(Polaczenie.Wlasciwosci.ContainsKey("Text"),
                              Czytaj_CSV(IO.Path.Combine(Polaczenie.Zrodlo, Zapytanie.Groups(2).Value), Polaczenie.Wlasciwosci("CharacterSet")),
