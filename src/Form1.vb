@@ -229,11 +229,9 @@ Public Class Form1
                         If IsNothing(rr) Then
                             Exit Do
                         End If
-                        ' Up to two trailing separators are removed. An empty line makes Mid throw
-                        ' (start 0), and the empty Catch below then ends copying, so no later
-                        ' lines reach the copy.
-                        If Mid(rr, rr.Length) = CSV_rozdzielane_znakiem Then rr = Mid(rr, 1, rr.Length - 1)
-                        If Mid(rr, rr.Length) = CSV_rozdzielane_znakiem Then rr = Mid(rr, 1, rr.Length - 1)
+                        ' Up to two trailing separators are removed.
+                        If Strings.Right(rr, 1) = CSV_rozdzielane_znakiem Then rr = Mid(rr, 1, rr.Length - 1)
+                        If Strings.Right(rr, 1) = CSV_rozdzielane_znakiem Then rr = Mid(rr, 1, rr.Length - 1)
                         If rt = True Then
                             If Mid(rr, 1, 1) = """" Then
                                 rr = Mid(rr, 2)
@@ -246,7 +244,7 @@ Public Class Form1
                             End If
                         End If
                         ' Runs whether or not quoting is on.
-                        If Mid(rr, rr.Length) = """" Then rr = Mid(rr, 1, rr.Length - 1)
+                        If Strings.Right(rr, 1) = """" Then rr = Mid(rr, 1, rr.Length - 1)
                         b_csv.WriteLine(rr)
                         b_csv.Flush()
                         My.Application.DoEvents()
@@ -261,9 +259,10 @@ Public Class Form1
                 b_csv = Nothing
 
                 ' The Text driver takes the folder as Data Source and the file as the table.
-                ' HDR=Yes uses the first line as column names, and CharacterSet=65001 reads UTF-8.
+                ' HDR=Yes uses the first line as column names, FORMAT gives the separator set in the
+                ' options, and CharacterSet=65001 reads UTF-8.
                 Dim ConnText As String = "Provider=Microsoft.ACE.OLEDB.12.0;" & _
-                "Data Source=" & f_name.Replace("New_" & OpenFileDialog1.SafeFileName, "") & ";Extended Properties=""Text;HDR=Yes;IMEX=1;FORMAT=CSVDelimited;CharacterSet=65001"""
+                "Data Source=" & f_name.Replace("New_" & OpenFileDialog1.SafeFileName, "") & ";Extended Properties=""Text;HDR=Yes;IMEX=1;FORMAT=Delimited(" & CSV_rozdzielane_znakiem & ");CharacterSet=65001"""
                 'Wczytuje plik po słowie 
                 Dim SqlText As String = "SELECT " & CStr(IIf(_Czy_Wersja_Demo = True, " TOP  10 ", "")) & " * FROM ["
                 SqlText = SqlText & "New_" & OpenFileDialog1.SafeFileName & "] "
@@ -343,14 +342,14 @@ Public Class Form1
 
         Dim v_nip As String = "", v_name As String = "", v_firstname As String = "", v_lastname As String = "", v_address As String = "", v_city As String = ""
 
-        ' Seller data is read from the row at index 1, so the table must hold at least two rows.
+        ' Seller data is read from the first row.
         ' The NIP keeps only what follows the first "PL", where there is one.
-        v_nip = Mid(_DataTable.Rows(1)("v_nip").ToString, If(InStr(_DataTable.Rows(1)("v_nip").ToString, "PL") > 0, InStr(_DataTable.Rows(1)("v_nip").ToString, "PL") + 2, 1))
-        v_name = _DataTable.Rows(1)("vendor")
-        v_firstname = _DataTable.Rows(1)("vendor")
+        v_nip = Mid(_DataTable.Rows(0)("v_nip").ToString, If(InStr(_DataTable.Rows(0)("v_nip").ToString, "PL") > 0, InStr(_DataTable.Rows(0)("v_nip").ToString, "PL") + 2, 1))
+        v_name = _DataTable.Rows(0)("vendor")
+        v_firstname = _DataTable.Rows(0)("vendor")
         v_lastname = ""
-        v_city = _DataTable.Rows(1)(11)
-        v_address = _DataTable.Rows(1)("address")
+        v_city = _DataTable.Rows(0)(11)
+        v_address = _DataTable.Rows(0)("address")
         Dim warehouse_id As String = "All"
         Dim warehouse_name As String = "Wszystkie magazyny"
         Dim GenTime As String = ""
@@ -373,135 +372,142 @@ Public Class Form1
             JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
             sourceEncoding = System.Text.Encoding.GetEncoding("UTF-8")
             Dim p_ As New IO.StreamWriter(JK_LastChar(FD.SelectedPath, "\") + "Plik " + pierwotna_nazwa_Pliku + " eksport dnia " + Format(Now(), "yyy-MM-dd HH-mm-ss") + ".xml", False, sourceEncoding)
-            p_.WriteLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
-            p_.WriteLine("<tns:JPK xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:tns=""http://jpk.mf.gov.pl/wzor/2017/11/13/1113/"" xmlns:etd=""http://crd.gov.pl/xml/schematy/dziedzinowe/mf/2016/01/25/eD/DefinicjeTypy/"">")
-            p_.WriteLine("<tns:Naglowek>")
-            p_.WriteLine("<tns:KodFormularza wersjaSchemy=""1-1"" kodSystemowy=""JPK_VAT (3)"">JPK_VAT</tns:KodFormularza>")
-            p_.WriteLine("<tns:WariantFormularza>3</tns:WariantFormularza>")
-            p_.WriteLine("<tns:CelZlozenia>0</tns:CelZlozenia>")
-            p_.WriteLine("<tns:DataWytworzeniaJPK>" + Format(Now(), "yyyy-MM-ddTHH:mm:ss") & "</tns:DataWytworzeniaJPK>")
-            p_.WriteLine("<tns:DataOd>" + sDate + "</tns:DataOd>")
-            p_.WriteLine("<tns:DataDo>" + eDate + "</tns:DataDo>")
-            p_.WriteLine("<tns:NazwaSystemu>Comarch ERP Optima (" + NazwaSystemu + ")</tns:NazwaSystemu>")
-            p_.WriteLine("</tns:Naglowek>")
-            p_.WriteLine("<tns:Podmiot1>")
-            ' Strips spaces and hyphens, then drops the first two characters if they are not
-            ' numeric. Example: "PL123-456" -> "123456".
-            p_.WriteLine("<tns:NIP>" + CStr(IIf(Not IsNumeric(Mid(v_nip.ToString.Replace(" ", "").Replace("-", ""), 1, 2)), Mid(v_nip.ToString.Replace(" ", "").Replace("-", ""), 3, 50), v_nip.ToString.Replace(" ", "").Replace("-", ""))) + "</tns:NIP>")
-            p_.WriteLine("<tns:PelnaNazwa>" + v_firstname.Trim + "</tns:PelnaNazwa>")
-            p_.WriteLine("</tns:Podmiot1>")
-            Dim LiczbaWierszySprzedazy As Integer = 0
-            Dim PodatekNalezny As Double = 0
-            Dim LiczbaWierszyZakupu As Integer = 0
-            Dim PodatekNaliczony As Double = 0
+            Try
+                p_.WriteLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
+                p_.WriteLine("<tns:JPK xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:tns=""http://jpk.mf.gov.pl/wzor/2017/11/13/1113/"" xmlns:etd=""http://crd.gov.pl/xml/schematy/dziedzinowe/mf/2016/01/25/eD/DefinicjeTypy/"">")
+                p_.WriteLine("<tns:Naglowek>")
+                p_.WriteLine("<tns:KodFormularza wersjaSchemy=""1-1"" kodSystemowy=""JPK_VAT (3)"">JPK_VAT</tns:KodFormularza>")
+                p_.WriteLine("<tns:WariantFormularza>3</tns:WariantFormularza>")
+                p_.WriteLine("<tns:CelZlozenia>0</tns:CelZlozenia>")
+                p_.WriteLine("<tns:DataWytworzeniaJPK>" + Format(Now(), "yyyy-MM-ddTHH:mm:ss") & "</tns:DataWytworzeniaJPK>")
+                p_.WriteLine("<tns:DataOd>" + sDate + "</tns:DataOd>")
+                p_.WriteLine("<tns:DataDo>" + eDate + "</tns:DataDo>")
+                p_.WriteLine("<tns:NazwaSystemu>Comarch ERP Optima (" + NazwaSystemu + ")</tns:NazwaSystemu>")
+                p_.WriteLine("</tns:Naglowek>")
+                p_.WriteLine("<tns:Podmiot1>")
+                ' Strips spaces and hyphens, then drops the first two characters if they are not
+                ' numeric. Example: "PL123-456" -> "123456".
+                p_.WriteLine("<tns:NIP>" + CStr(IIf(Not IsNumeric(Mid(v_nip.ToString.Replace(" ", "").Replace("-", ""), 1, 2)), Mid(v_nip.ToString.Replace(" ", "").Replace("-", ""), 3, 50), v_nip.ToString.Replace(" ", "").Replace("-", ""))) + "</tns:NIP>")
+                p_.WriteLine("<tns:PelnaNazwa>" + Security.SecurityElement.Escape(v_firstname.Trim) + "</tns:PelnaNazwa>")
+                p_.WriteLine("</tns:Podmiot1>")
+                Dim LiczbaWierszySprzedazy As Integer = 0
+                Dim PodatekNalezny As Double = 0
+                Dim LiczbaWierszyZakupu As Integer = 0
+                Dim PodatekNaliczony As Double = 0
 
-            For Each r In dv
-                Dim r_issue_date As Date
-                Try
-                    ' Parses the first 10 characters of issue_date using the current culture. The
-                    ' fallback handles a value that is already a Date, e.g. from Excel. If both
-                    ' fail, the loop stops, but the closing tags and control section below are
-                    ' still written for the rows done so far.
-                    r_issue_date = Mid(r("issue_date").ToString, 1, 10)
-                Catch ex As Exception
-                    oo()
+                For Each r In dv
+                    Dim r_issue_date As Date
                     Try
-                        r_issue_date = r("issue_date")
-                    Catch ex2 As Exception
-                        JK_Komunikat(_Tlo.Czerwone, _Ikona.x, "", "Błędny format daty!||Data: " & r("issue_date") & "||Przerywam pracę!")
-                        Exit For
+                        ' Parses the first 10 characters of issue_date using the current culture. The
+                        ' fallback handles a value that is already a Date, e.g. from Excel. If both
+                        ' fail, the export stops with an error.
+                        r_issue_date = Mid(r("issue_date").ToString, 1, 10)
+                    Catch ex As Exception
+                        oo()
+                        Try
+                            r_issue_date = r("issue_date")
+                        Catch ex2 As Exception
+                            Throw New Exception("Błędny format daty!||Data: " & r("issue_date") & "||Przerywam pracę!")
+                        End Try
                     End Try
-                End Try
 
-                Dim PominajPozycje As Boolean = False
-                ' With the checkbox on, rows whose c_nip is empty after removing spaces and
-                ' hyphens are left out.
-                If CheckBox_PomijajParagony.Checked = True And r("c_nip").ToString.Replace(" ", "").Replace("-", "").Trim = "" Then
-                    PominajPozycje = True
-                End If
+                    Dim PominajPozycje As Boolean = False
+                    ' With the checkbox on, rows whose c_nip is empty after removing spaces and
+                    ' hyphens are left out.
+                    If CheckBox_PomijajParagony.Checked = True And r("c_nip").ToString.Replace(" ", "").Replace("-", "").Trim = "" Then
+                        PominajPozycje = True
+                    End If
 
-                ' Wg Daty Sprzedazy
-                If PominajPozycje = False Then
-                    ' A row is skipped here only when both net and VAT are null.
-                    If Not (IsDBNull(r("net_value")) And IsDBNull(r("vat_value"))) Then
-                        ' Net value is compared as text, not as a number. "0.00" sorts after "0"
-                        ' and passes, while a leading "-" sorts before "0" and is skipped.
-                        ' vat_value must also be non-empty.
-                        If r("net_value").ToString.Trim > "0" And r("vat_value").ToString.Trim <> "" Then
-                            ' Dates are compared as "yyyy-MM-dd" text. The upper bound has "
-                            ' 99:99:99" appended, so the end day is included: "2024-05-31" sorts
-                            ' before "2024-05-31 99:99:99" because it is its prefix.
-                            If Format(r_issue_date, "yyyy-MM-dd") >= sDate And Format(r_issue_date, "yyyy-MM-dd") <= Format(CDate(eDate), "yyyy-MM-dd 99:99:99") Then
-                                JK_Progres.Label.Text = "Eksport dokumentu: " & r("invoice_number")
-                                Application.DoEvents()
-                                LiczbaWierszySprzedazy += 1
-                                p_.WriteLine("<tns:SprzedazWiersz>")
-                                p_.WriteLine("<tns:LpSprzedazy>" + LiczbaWierszySprzedazy.ToString + "</tns:LpSprzedazy>")
-                                ' An empty buyer NIP, after removing spaces, hyphens and the
-                                ' ChrW(3)-separated prefix, is written as "brak".
-                                p_.WriteLine("<tns:NrKontrahenta>" + CStr(IIf(r("c_nip").ToString.Replace(" ", "").Replace("-", "").Replace("pol-nip" + ChrW(3) + "NIP" + ChrW(3) + "PL", "").Trim = "", "brak", r("c_nip").ToString.Replace(" ", "").Replace("-", "").Replace("pol-nip" + ChrW(3) + "NIP" + ChrW(3) + "PL", "").Trim)) + "</tns:NrKontrahenta>")
-                                ' The XML is built as raw text with no escaping, so "&" is
-                                ' replaced to keep the file well-formed.
-                                p_.WriteLine("<tns:NazwaKontrahenta>" + (r("biz_name").ToString.Replace("\N", "") + " " & r("firstname") & " " & r("lastname")).ToString.Trim.Replace("&", " ") + "</tns:NazwaKontrahenta>")
-                                If r.Table.Columns.Contains("city") And r.Table.Columns.Contains("address1") Then
-                                    ' Column 20 is read by position, so this depends on the
-                                    ' export's column order.
-                                    p_.WriteLine("<tns:AdresKontrahenta>" & (r(20).ToString.Trim + " " + r("city").ToString.Trim + "," & r("address1") & " " & r("address2")).Trim.Replace("&", " ") & "</tns:AdresKontrahenta>")
-                                Else
-                                    p_.WriteLine("<tns:AdresKontrahenta>" & (r("address").ToString.Trim + "," & r("address2")).Trim.Replace("&", " ") & "</tns:AdresKontrahenta>")
+                    ' Wg Daty Sprzedazy
+                    If PominajPozycje = False Then
+                        ' A row is skipped here only when both net and VAT are null.
+                        If Not (IsDBNull(r("net_value")) And IsDBNull(r("vat_value"))) Then
+                            ' Net value is compared as text, not as a number. "0.00" sorts after "0"
+                            ' and passes, while a leading "-" sorts before "0" and is skipped.
+                            ' vat_value must also be non-empty.
+                            If r("net_value").ToString.Trim > "0" And r("vat_value").ToString.Trim <> "" Then
+                                ' Dates are compared as "yyyy-MM-dd" text. The upper bound has "
+                                ' 99:99:99" appended, so the end day is included: "2024-05-31" sorts
+                                ' before "2024-05-31 99:99:99" because it is its prefix.
+                                If Format(r_issue_date, "yyyy-MM-dd") >= sDate And Format(r_issue_date, "yyyy-MM-dd") <= Format(CDate(eDate), "yyyy-MM-dd 99:99:99") Then
+                                    JK_Progres.Label.Text = "Eksport dokumentu: " & r("invoice_number")
+                                    Application.DoEvents()
+                                    LiczbaWierszySprzedazy += 1
+                                    p_.WriteLine("<tns:SprzedazWiersz>")
+                                    p_.WriteLine("<tns:LpSprzedazy>" + LiczbaWierszySprzedazy.ToString + "</tns:LpSprzedazy>")
+                                    ' An empty buyer NIP, after removing spaces, hyphens and the
+                                    ' ChrW(3)-separated prefix, is written as "brak".
+                                    p_.WriteLine("<tns:NrKontrahenta>" + CStr(IIf(r("c_nip").ToString.Replace(" ", "").Replace("-", "").Replace("pol-nip" + ChrW(3) + "NIP" + ChrW(3) + "PL", "").Trim = "", "brak", r("c_nip").ToString.Replace(" ", "").Replace("-", "").Replace("pol-nip" + ChrW(3) + "NIP" + ChrW(3) + "PL", "").Trim)) + "</tns:NrKontrahenta>")
+                                    ' "&" is replaced by a space, and the text is escaped to keep the
+                                    ' file well-formed.
+                                    p_.WriteLine("<tns:NazwaKontrahenta>" + Security.SecurityElement.Escape((r("biz_name").ToString.Replace("\N", "") + " " & r("firstname") & " " & r("lastname")).ToString.Trim.Replace("&", " ")) + "</tns:NazwaKontrahenta>")
+                                    If r.Table.Columns.Contains("city") And r.Table.Columns.Contains("address1") Then
+                                        ' Column 20 is read by position, so this depends on the
+                                        ' export's column order.
+                                        p_.WriteLine("<tns:AdresKontrahenta>" & Security.SecurityElement.Escape((r(20).ToString.Trim + " " + r("city").ToString.Trim + "," & r("address1") & " " & r("address2")).Trim.Replace("&", " ")) & "</tns:AdresKontrahenta>")
+                                    Else
+                                        p_.WriteLine("<tns:AdresKontrahenta>" & Security.SecurityElement.Escape((r("address").ToString.Trim + "," & r("address2")).Trim.Replace("&", " ")) & "</tns:AdresKontrahenta>")
+                                    End If
+                                    p_.WriteLine("<tns:DowodSprzedazy>" & Security.SecurityElement.Escape(r("invoice_number") & "") & "</tns:DowodSprzedazy>")
+                                    p_.WriteLine("<tns:DataWystawienia>" + Format(r_issue_date, "yyyy-MM-dd") + "</tns:DataWystawienia>")
+                                    p_.WriteLine("<tns:DataSprzedazy>" & Format(r_issue_date, "yyyy-MM-dd") & "</tns:DataSprzedazy>")
+                                    ' vat_rate is a fraction with "." turned into "," before CDbl, so
+                                    ' parsing relies on a comma decimal culture. Example: "0.23" ->
+                                    ' 0,23 -> 23 -> K_19/K_20. A rate matching no Case stops the export
+                                    ' with an error.
+                                    Select Case CInt(CDbl(IIf((r("vat_rate") & "").ToString.Replace(".", ",").Trim = "", 0, (r("vat_rate") & "").ToString.Replace(".", ","))) * 100)
+                                        Case 0
+                                            ' Output uses "." as the decimal point whatever the
+                                            ' current culture. Rounding is to 2 places with halves
+                                            ' away from zero.
+                                            p_.WriteLine("<tns:K_13>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_13>")
+
+                                        Case 5
+                                            p_.WriteLine("<tns:K_15>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_15>")
+                                            p_.WriteLine("<tns:K_16>" + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_16>")
+                                        Case 7, 8
+                                            p_.WriteLine("<tns:K_17>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_17>")
+                                            p_.WriteLine("<tns:K_18>" + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_18>")
+
+                                        Case 22, 23
+                                            p_.WriteLine("<tns:K_19>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_19>")
+                                            p_.WriteLine("<tns:K_20>" + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_20>")
+                                        Case Else
+                                            Throw New Exception("Nieobsługiwana stawka VAT: " & r("vat_rate"))
+                                    End Select
+                                    ' Added for every exported row. The control total is a sum of values
+                                    ' already rounded to 2 places.
+                                    PodatekNalezny = PodatekNalezny + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero)
+                                    p_.WriteLine("</tns:SprzedazWiersz>")
+                                    p_.Flush()
                                 End If
-                                p_.WriteLine("<tns:DowodSprzedazy>" & r("invoice_number") & "</tns:DowodSprzedazy>")
-                                p_.WriteLine("<tns:DataWystawienia>" + Format(r_issue_date, "yyyy-MM-dd") + "</tns:DataWystawienia>")
-                                p_.WriteLine("<tns:DataSprzedazy>" & Format(r_issue_date, "yyyy-MM-dd") & "</tns:DataSprzedazy>")
-                                ' vat_rate is a fraction with "." turned into "," before CDbl, so
-                                ' parsing relies on a comma decimal culture. Example: "0.23" ->
-                                ' 0,23 -> 23 -> K_19/K_20. A rate matching no Case writes no K_
-                                ' fields.
-                                Select Case CInt(CDbl(IIf((r("vat_rate") & "").ToString.Replace(".", ",").Trim = "", 0, (r("vat_rate") & "").ToString.Replace(".", ","))) * 100)
-                                    Case 0
-                                        ' Output uses "." as the decimal point whatever the
-                                        ' current culture. Rounding is to 2 places with halves
-                                        ' away from zero.
-                                        p_.WriteLine("<tns:K_13>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_13>")
-
-                                    Case 5
-                                        p_.WriteLine("<tns:K_15>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_15>")
-                                        p_.WriteLine("<tns:K_16>" + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_16>")
-                                    Case 7, 8
-                                        p_.WriteLine("<tns:K_17>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_17>")
-                                        p_.WriteLine("<tns:K_18>" + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_18>")
-
-                                    Case 22, 23
-                                        p_.WriteLine("<tns:K_19>" + Math.Round(CDbl(JK_Null(r("net_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_19>")
-                                        p_.WriteLine("<tns:K_20>" + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:K_20>")
-                                End Select
-                                ' Added for every exported row, whatever the rate branch above
-                                ' wrote. The control total is a sum of values already rounded to 2
-                                ' places.
-                                PodatekNalezny = PodatekNalezny + Math.Round(CDbl(JK_Null(r("vat_value"), 0).ToString.Replace(".", ",")), 2, MidpointRounding.AwayFromZero)
-                                p_.WriteLine("</tns:SprzedazWiersz>")
-                                p_.Flush()
                             End If
                         End If
                     End If
+                Next
+                ' SprzedazCtrl is written only when at least one row was exported. With none, the file
+                ' has just Naglowek and Podmiot1.
+                If LiczbaWierszySprzedazy > 0 Then
+                    p_.WriteLine("<tns:SprzedazCtrl>")
+                    p_.WriteLine("<tns:LiczbaWierszySprzedazy>" + LiczbaWierszySprzedazy.ToString + "</tns:LiczbaWierszySprzedazy>")
+                    p_.WriteLine("<tns:PodatekNalezny>" + Math.Round(PodatekNalezny, 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:PodatekNalezny>")
+                    p_.WriteLine("</tns:SprzedazCtrl>")
                 End If
-            Next
-            ' SprzedazCtrl is written only when at least one row was exported. With none, the file
-            ' has just Naglowek and Podmiot1.
-            If LiczbaWierszySprzedazy > 0 Then
-                p_.WriteLine("<tns:SprzedazCtrl>")
-                p_.WriteLine("<tns:LiczbaWierszySprzedazy>" + LiczbaWierszySprzedazy.ToString + "</tns:LiczbaWierszySprzedazy>")
-                p_.WriteLine("<tns:PodatekNalezny>" + Math.Round(PodatekNalezny, 2, MidpointRounding.AwayFromZero).ToString.Replace(",", ".") + "</tns:PodatekNalezny>")
-                p_.WriteLine("</tns:SprzedazCtrl>")
-            End If
-            p_.WriteLine("</tns:JPK>")
-            p_.Flush()
-            p_.Close()
-            JK_Progres_Ukryj(JK_Progres)
-            ' After an export, a file must be loaded again before the next one.
-            Button_Zapisz.Enabled = False
-            Me.Enabled = True
-            JK_Komunikat(_Tlo.Zielone, _Ikona.i, , "||Zakończono eksport dokumentów.||Dokumenty zapisano w " + JK_LastChar(FD.SelectedPath, "\"))
+                p_.WriteLine("</tns:JPK>")
+                p_.Flush()
+                p_.Close()
+                JK_Progres_Ukryj(JK_Progres)
+                ' After an export, a file must be loaded again before the next one.
+                Button_Zapisz.Enabled = False
+                Me.Enabled = True
+                JK_Komunikat(_Tlo.Zielone, _Ikona.i, , "||Zakończono eksport dokumentów.||Dokumenty zapisano w " + JK_LastChar(FD.SelectedPath, "\"))
+            Catch ex As Exception
+                ' A failed export closes the file, gives the form back and reports the error.
+                p_.Close()
+                JK_Progres_Ukryj(JK_Progres)
+                Me.Enabled = True
+                JK_Komunikat(_Tlo.Czerwone, _Ikona.x, "Błąd", ex.Message)
+            End Try
         End If
 
     End Sub

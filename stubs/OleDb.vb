@@ -3,8 +3,9 @@
 ' OleDb.OleDbConnection finds it before System.Data.OleDb. It reads what the connection string and
 ' "SELECT [TOP n] * FROM [table]" name: "Excel 12.0" (Data Source = the workbook, [Sheet1$] = the sheet,
 ' read by ExcelDataReader) or "Text" (Data Source = the folder, [file] = the CSV file in it, read by
-' TextFieldParser). The first row holds the column names (HDR=Yes); an empty cell is DBNull; a column
-' keeps its values' type when they all share one, else it is text (IMEX=1).
+' TextFieldParser; FORMAT=Delimited(x) splits on x, else on commas). The first row holds the column
+' names (HDR=Yes); an empty cell is DBNull; a column keeps its values' type when they all share one,
+' else it is text (IMEX=1).
 Imports System.Data.Common
 Imports System.Text.RegularExpressions
 Imports ExcelDataReader
@@ -17,7 +18,7 @@ Namespace OleDb
 
         Public Sub New(connectionString As String)
             Ustawienia.ConnectionString = connectionString
-            For Each Para In Ustawienia("Extended Properties").ToString.Split(";"c)
+            For Each Para In Regex.Split(Ustawienia("Extended Properties").ToString, ";(?![^(]*\))")
                 Dim Czesci = Para.Split("="c)
                 Wlasciwosci(Czesci(0).Trim) = If(Czesci.Length > 1, Czesci(1).Trim, "")
             Next
@@ -66,7 +67,7 @@ Namespace OleDb
             Dim Zapytanie = Regex.Match(Polecenie.Zapytanie, "^\s*SELECT\s+(?:TOP\s+(\d+)\s+)?\*\s+FROM\s+\[(.+)\]\s*$", RegexOptions.IgnoreCase)
             Dim Polaczenie = Polecenie.Polaczenie
             Dim Wiersze = If(Polaczenie.Wlasciwosci.ContainsKey("Text"),
-                             Czytaj_CSV(IO.Path.Combine(Polaczenie.Zrodlo, Zapytanie.Groups(2).Value), Polaczenie.Wlasciwosci("CharacterSet")),
+                             Czytaj_CSV(IO.Path.Combine(Polaczenie.Zrodlo, Zapytanie.Groups(2).Value), Polaczenie.Wlasciwosci("CharacterSet"), Regex.Match(Polaczenie.Wlasciwosci("FORMAT"), "^Delimited\((.+)\)$").Groups(1).Value),
                              Czytaj_Arkusz(Polaczenie.Zrodlo, Zapytanie.Groups(2).Value.TrimEnd("$"c)))
             Dim Naglowek = Wiersze(0)
             Dim Dane = Wiersze.Skip(1).Take(If(Zapytanie.Groups(1).Success, CInt(Zapytanie.Groups(1).Value), Integer.MaxValue)).ToList
@@ -100,10 +101,10 @@ Namespace OleDb
             Throw New ArgumentException("Nie znaleziono arkusza '" & Arkusz & "' w pliku " & Plik)
         End Function
 
-        Private Shared Function Czytaj_CSV(Plik As String, Kodowanie As String) As List(Of Object())
+        Private Shared Function Czytaj_CSV(Plik As String, Kodowanie As String, Separator As String) As List(Of Object())
             Dim Wiersze As New List(Of Object())
             Using Parser As New TextFieldParser(Plik, Text.Encoding.GetEncoding(CInt(Kodowanie)))
-                Parser.SetDelimiters(",")
+                Parser.SetDelimiters(If(Separator = "", ",", Separator))
                 Parser.HasFieldsEnclosedInQuotes = True
                 While Not Parser.EndOfData
                     Wiersze.Add(Parser.ReadFields().Select(Function(p) If(p = "", Nothing, CObj(p))).ToArray)

@@ -10,9 +10,9 @@ Module Pomocnik
     ' Each message window seen: "title|background colour|text".
     Public ReadOnly Komunikaty As New List(Of String)
 
-    Function Uruchom(Optional Typ_Pliku As String = "XLS", Optional Cudzyslow As String = "Nie") As Form1
+    Function Uruchom(Optional Typ_Pliku As String = "XLS", Optional Cudzyslow As String = "Nie", Optional Separator As String = ",") As Form1
         Rejestr_Zapisz("Obsługa plików <CSV/XLS>", Typ_Pliku, False)
-        Rejestr_Zapisz("CSV rozdzielane znakiem", ",", False)
+        Rejestr_Zapisz("CSV rozdzielane znakiem", Separator, False)
         Rejestr_Zapisz("Czy wiersz jest otaczany cudzysłowiem <Tak/Nie>", Cudzyslow, False)
         Komunikaty.Clear()
         Odpowiedzi.Clear()

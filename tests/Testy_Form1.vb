@@ -84,13 +84,13 @@ Public Class Testy_Form1
 
     <Fact>
     Public Sub CSV_czyszczony_i_w_DEMO_tylko_10_dokumentow()
-        Dim Linie As New List(Of String) From {Naglowek & ","}
+        Dim Linie As New List(Of String) From {Naglowek & ",", ""}
         Linie.Add("""FV/0,2024-05-03 10:00:00,\N,\N,Anna,Nowak,50.00,4.00,54.00,0.08" & Sprzedawca & """")
         For i = 1 To 11
             Linie.Add("""FV/" & i & ",2024-05-03 10:00:00,PL 525-234-40-78,Firma,Jan,Kowalski,100.00,23.00,123.00,0.23" & Sprzedawca & """")
         Next
-        Dim F = Uruchom("CSV", "Tak")
-        Dim DGV = Wczytaj(F, Zapisz_CSV("raport.csv", Linie))
+        Dim F = Uruchom("CSV", "Tak", ";")
+        Dim DGV = Wczytaj(F, Zapisz_CSV("raport.csv", Linie.Select(Function(l) l.Replace(",", ";"))))
         Assert.Equal(10, DGV.Rows.Count)
         Assert.Equal("", DGV.Rows(0).Cells("DGV_Dok_NIP").Value)
         Assert.Equal("", DGV.Rows(0).Cells("DGV_Dok_Kontrahent").Value)
@@ -167,16 +167,31 @@ Public Class Testy_Form1
     End Sub
 
     <Fact>
-    Public Sub Bledna_data_przerywa_eksport_a_plik_jest_zamkniety()
+    Public Sub Eksport_jednego_dokumentu_bierze_sprzedawce_z_niego()
         Dim F = Uruchom("CSV")
-        Wczytaj(F, Zapisz_CSV("zla_data.csv", {Naglowek,
-            "FV/1,2024-05-03 10:00:00,PL5252344078,Firma A,Jan,Kowalski,100,23,123,0.23" & Sprzedawca,
-            "FV/2,2024-13-45,PL5252344078,Firma B,Jan,Kowalski,100,23,123,0.23" & Sprzedawca.Replace("PL ", "")})) ' seller NIP without "PL" in row 1
+        Wczytaj(F, Zapisz_CSV("jeden.csv", {Naglowek, "FV/1,2024-05-03 10:00:00,PL5252344078,Firma A,Jan,Kowalski,100,23,123,0.23" & Sprzedawca.Replace("PL ", "")}))
         Znajdz(Of DateTimePicker)(F, "DateTimePicker1").Value = #5/3/2024#
-        Dim JPK = XDocument.Parse(Eksportuj(F, Komunikat, Komunikat).Tekst)
-        Assert.Equal("|Red|Błędny format daty!" & vbCrLf & vbCrLf & "Data: 2024-13-45" & vbCrLf & vbCrLf & "Przerywam pracę!", Komunikaty(1).Substring(Komunikaty(1).IndexOf("|")))
-        Assert.Equal({"FV/1"}, JPK.Descendants.Where(Function(e) e.Name.LocalName = "DowodSprzedazy").Select(Function(e) e.Value))
-        Assert.Contains("|Green|", Komunikaty(2))
+        Dim JPK = XDocument.Parse(Eksportuj(F, Komunikat).Tekst)
         Assert.Equal("1112223344", JPK.Descendants.Single(Function(e) e.Name.LocalName = "NIP").Value)
+        Assert.Equal({"FV/1"}, JPK.Descendants.Where(Function(e) e.Name.LocalName = "DowodSprzedazy").Select(Function(e) e.Value))
+        Assert.Contains("|Green|", Komunikaty(1))
+    End Sub
+
+    <Fact>
+    Public Sub Bledna_kwota_lub_data_przerywa_eksport_z_bledem()
+        For Each Zly In {"FV/2,2024-05-04 10:00:00,PL5252344078,Firma B,Jan,Kowalski,sto,23,123,0.23", "FV/2,2024-13-45,PL5252344078,Firma B,Jan,Kowalski,100,23,123,0.23"}
+            Dim F = Uruchom("CSV")
+            Wczytaj(F, Zapisz_CSV("zle.csv", {Naglowek, "FV/1,2024-05-03 10:00:00,PL5252344078,Firma A,Jan,Kowalski,100,23,123,0.23" & Sprzedawca, Zly & Sprzedawca}))
+            Znajdz(Of DateTimePicker)(F, "DateTimePicker1").Value = #5/3/2024#
+            Dim Tekst = Eksportuj(F, Komunikat).Tekst
+            Assert.StartsWith("<?xml", Tekst)
+            Assert.DoesNotContain("</tns:JPK>", Tekst)
+            Assert.Equal(2, Komunikaty.Count)
+            Assert.Contains("|Red|", Komunikaty(1))
+            Assert.True(F.Enabled)
+            Assert.False(Application.OpenForms.OfType(Of JK_Progress).Single.Visible)
+            Zamknij()
+        Next
+        Assert.EndsWith("|Red|Błędny format daty!" & vbCrLf & vbCrLf & "Data: 2024-13-45" & vbCrLf & vbCrLf & "Przerywam pracę!", Komunikaty(1))
     End Sub
 End Class
