@@ -221,31 +221,31 @@ Public Class Form1
                 ' after loading.
                 f_name = Replace(OpenFileDialog1.FileName, OpenFileDialog1.SafeFileName, "New_" & OpenFileDialog1.SafeFileName)
                 Dim b_csv As New StreamWriter(f_name)
-                Dim rr As String = ""
-                Dim rt As Boolean = If(Rejestr_Odczytaj("Czy wiersz jest otaczany cudzysłowiem <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK", True, False)
+                Dim wiersz As String = ""
+                Dim czy_cudzyslow As Boolean = Rejestr_Odczytaj("Czy wiersz jest otaczany cudzysłowiem <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK"
                 Try
                     Do
-                        rr = f_csv.ReadLine
-                        If IsNothing(rr) Then
+                        wiersz = f_csv.ReadLine
+                        If IsNothing(wiersz) Then
                             Exit Do
                         End If
                         ' Up to two trailing separators are removed.
-                        If Strings.Right(rr, 1) = CSV_rozdzielane_znakiem Then rr = Mid(rr, 1, rr.Length - 1)
-                        If Strings.Right(rr, 1) = CSV_rozdzielane_znakiem Then rr = Mid(rr, 1, rr.Length - 1)
-                        If rt = True Then
-                            If Mid(rr, 1, 1) = """" Then
-                                rr = Mid(rr, 2)
+                        If Strings.Right(wiersz, 1) = CSV_rozdzielane_znakiem Then wiersz = Mid(wiersz, 1, wiersz.Length - 1)
+                        If Strings.Right(wiersz, 1) = CSV_rozdzielane_znakiem Then wiersz = Mid(wiersz, 1, wiersz.Length - 1)
+                        If czy_cudzyslow = True Then
+                            If Mid(wiersz, 1, 1) = """" Then
+                                wiersz = Mid(wiersz, 2)
                                 ' With quoting on, the opening quote is dropped, a quote before
                                 ' two separators is removed, and doubled quotes become single.
                                 ' Example with ",": "abc,,def" -> abc,,def (the closing quote goes
                                 ' below).
-                                rr = rr.Replace("""" & CSV_rozdzielane_znakiem & CSV_rozdzielane_znakiem, CSV_rozdzielane_znakiem & CSV_rozdzielane_znakiem)
-                                rr = rr.Replace("""""", """")
+                                wiersz = wiersz.Replace("""" & CSV_rozdzielane_znakiem & CSV_rozdzielane_znakiem, CSV_rozdzielane_znakiem & CSV_rozdzielane_znakiem)
+                                wiersz = wiersz.Replace("""""", """")
                             End If
                         End If
                         ' Runs whether or not quoting is on.
-                        If Strings.Right(rr, 1) = """" Then rr = Mid(rr, 1, rr.Length - 1)
-                        b_csv.WriteLine(rr)
+                        If Strings.Right(wiersz, 1) = """" Then wiersz = Mid(wiersz, 1, wiersz.Length - 1)
+                        b_csv.WriteLine(wiersz)
                         b_csv.Flush()
                         My.Application.DoEvents()
                     Loop While True
