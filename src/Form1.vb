@@ -121,8 +121,8 @@ Public Class Form1
         ' nine columns bound by the grid remain. _DataTable stays complete for the export, which
         ' needs vendor, address and vat_rate.
         For i = aDT.Columns.Count - 1 To 0 Step -1
-            Dim kk As String = aDT.Columns(i).ColumnName.ToUpper
-            Select Case kk
+            Dim nazwa_kolumny As String = aDT.Columns(i).ColumnName.ToUpper
+            Select Case nazwa_kolumny
                 Case "invoice_number".ToUpper
                 Case "issue_date".ToUpper
                 Case "c_nip".ToUpper
@@ -361,7 +361,7 @@ Public Class Form1
 
 
         ' Select with no filter returns every row as an array.
-        Dim dv As DataRow() = _DataTable.Select
+        Dim wiersze As DataRow() = _DataTable.Select
         ' FBD - Wybierz miejsce zapisu
         Dim FD As New FolderBrowserDialog
 
@@ -395,7 +395,7 @@ Public Class Form1
                 Dim LiczbaWierszyZakupu As Integer = 0
                 Dim PodatekNaliczony As Double = 0
 
-                For Each r In dv
+                For Each r In wiersze
                     Dim r_issue_date As Date
                     Try
                         ' Parses the first 10 characters of issue_date using the current culture. The
