@@ -411,15 +411,15 @@ Public Class Form1
                         End Try
                     End Try
 
-                    Dim PominajPozycje As Boolean = False
+                    Dim PomijajPozycje As Boolean = False
                     ' With the checkbox on, rows whose c_nip is empty after removing spaces and
                     ' hyphens are left out.
                     If CheckBox_PomijajParagony.Checked = True And r("c_nip").ToString.Replace(" ", "").Replace("-", "").Trim = "" Then
-                        PominajPozycje = True
+                        PomijajPozycje = True
                     End If
 
                     ' Wg Daty Sprzedazy
-                    If PominajPozycje = False Then
+                    If PomijajPozycje = False Then
                         ' A row is skipped here only when both net and VAT are null.
                         If Not (IsDBNull(r("net_value")) And IsDBNull(r("vat_value"))) Then
                             ' Net value is compared as text, not as a number. "0.00" sorts after "0"
