@@ -366,12 +366,12 @@ Public Class Form1
         Dim FD As New FolderBrowserDialog
 
         If FD.ShowDialog = DialogResult.OK Then
-            Dim sourceEncoding As System.Text.Encoding
+            Dim kodowanie_XML As System.Text.Encoding
             Me.Enabled = False
             JK_Progres.Label.Text = "Eksport dokumentów..."
             JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
-            sourceEncoding = System.Text.Encoding.GetEncoding("UTF-8")
-            Dim p_ As New IO.StreamWriter(JK_LastChar(FD.SelectedPath, "\") + "Plik " + pierwotna_nazwa_Pliku + " eksport dnia " + Format(Now(), "yyyy-MM-dd HH-mm-ss") + ".xml", False, sourceEncoding)
+            kodowanie_XML = System.Text.Encoding.GetEncoding("UTF-8")
+            Dim p_ As New IO.StreamWriter(JK_LastChar(FD.SelectedPath, "\") + "Plik " + pierwotna_nazwa_Pliku + " eksport dnia " + Format(Now(), "yyyy-MM-dd HH-mm-ss") + ".xml", False, kodowanie_XML)
             Try
                 p_.WriteLine("<?xml version=""1.0"" encoding=""UTF-8""?>")
                 p_.WriteLine("<tns:JPK xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"" xmlns:tns=""http://jpk.mf.gov.pl/wzor/2017/11/13/1113/"" xmlns:etd=""http://crd.gov.pl/xml/schematy/dziedzinowe/mf/2016/01/25/eD/DefinicjeTypy/"">")
