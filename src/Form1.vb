@@ -387,7 +387,7 @@ Public Class Form1
                 p_.WriteLine("<tns:Podmiot1>")
                 ' Strips spaces and hyphens, then drops the first two characters if they are not
                 ' numeric. Example: "PL123-456" -> "123456".
-                p_.WriteLine("<tns:NIP>" + CStr(IIf(Not IsNumeric(Mid(v_nip.ToString.Replace(" ", "").Replace("-", ""), 1, 2)), Mid(v_nip.ToString.Replace(" ", "").Replace("-", ""), 3, 50), v_nip.ToString.Replace(" ", "").Replace("-", ""))) + "</tns:NIP>")
+                p_.WriteLine("<tns:NIP>" + CStr(IIf(Not IsNumeric(Mid(v_nip.Replace(" ", "").Replace("-", ""), 1, 2)), Mid(v_nip.Replace(" ", "").Replace("-", ""), 3, 50), v_nip.Replace(" ", "").Replace("-", ""))) + "</tns:NIP>")
                 p_.WriteLine("<tns:PelnaNazwa>" + Security.SecurityElement.Escape(v_firstname.Trim) + "</tns:PelnaNazwa>")
                 p_.WriteLine("</tns:Podmiot1>")
                 Dim LiczbaWierszySprzedazy As Integer = 0
