@@ -170,7 +170,6 @@ Public Class Form1
             JK_Progres_Pokaz_Center_Form(Me, JK_Progres)
             Try
                 Dim connectionString As String
-                Dim fileName As String = OpenFileDialog1.FileName ' sciezka
                 ' Plik Excell XLS
                 connectionString = "Provider=Microsoft.ACE.OLEDB.12.0;" &
                 "Data Source=" & OpenFileDialog1.FileName & ";" &
